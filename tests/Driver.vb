@@ -48,10 +48,7 @@ Module Driver
                         WaitUntil("Label2", Function() lastLabel IsNot Nothing)
                     Case "pause"
                         Dim begun As Integer = Environment.TickCount
-                        Do While Environment.TickCount - begun < 2000
-                            Watch()
-                            Thread.Sleep(20)
-                        Loop
+                        WaitUntil("two seconds", Function() Environment.TickCount - begun >= 2000)
                     Case "stop"
                         Report("stopped")
                         Environment.Exit(99)

@@ -1,5 +1,5 @@
 ' Stand-in for the "3G" unit behind the USB-serial adapter (a device). It owns a pty and links the
-' pty's slave as COM<n> in the working folder, where the driver stand-in finds it and SerialPort
+' pty's slave as COM5 in the working folder, where the driver stand-in finds it and SerialPort
 ' opens it. On the master side it plays the unit:
 '  - each time the program opens the port (seen as the line set to 57600 baud) it sends its version
 '    banner once, as the unit does when switched on; the first connection is the main board, the
@@ -9,9 +9,9 @@
 '  - each block that ends on a byte 0x45 gets one byte 0x11;
 '  - what each board received goes to <board>.received in the working folder, and unit.log says
 '    whether it equals that board's image.
-' Options: --port N (COM<N>, default 5), --two-part (banner in two parts, the second exactly 26
-' characters, sent once the first has been read), --bad-remainder (the second part one character
-' short), --no-ack (blocks are not answered), --reject (every header is rejected).
+' Options: --two-part (the banner in two parts, the second exactly 26 characters, sent once the
+' first has been read), --bad-remainder (the second part one character short), --no-ack (blocks
+' are not answered), --reject (every header is rejected).
 Imports System.Runtime.InteropServices
 Imports System.Threading
 
@@ -51,16 +51,16 @@ Module Unit
     End Function
 
     Private master, slave As Integer
-    Private options As New List(Of String)
+    Private options As String()
     Private ReadOnly images As New Dictionary(Of String, Byte())
     Private ReadOnly received As New Dictionary(Of String, List(Of Byte))
     Private board As String
-    Private header As New List(Of Byte)
+    Private ReadOnly header As New List(Of Byte)
     Private accepted As Boolean
 
     Sub Main(ByVal args As String())
-        options.AddRange(args)
-        Dim port As String = "COM" & If(options.Contains("--port"), options(options.IndexOf("--port") + 1), "5")
+        options = args
+        Const port As String = "COM5"
         Dim folder As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "images")
         images("main") = IO.File.ReadAllBytes(IO.Path.Combine(folder, "3G_FL760_Main_V2_FF_100519.bin"))
         images("sensor") = IO.File.ReadAllBytes(IO.Path.Combine(folder, "3G_FL760_Sensor_V2_FF_100519.bin"))
