@@ -16,7 +16,7 @@ Public Module D2XX_mod
             If Integer.TryParse(IO.Path.GetFileName(entry).Substring(3), n) Then numbers.Add(n)
         Next
         numbers.Sort()
-        If deviceNumber < 0 OrElse deviceNumber >= numbers.Count Then Return FT_STATUS.FT_DEVICE_NOT_FOUND
+        If deviceNumber >= numbers.Count Then Return FT_STATUS.FT_DEVICE_NOT_FOUND
         handle = numbers(deviceNumber)
         Return FT_STATUS.FT_OK
     End Function
