@@ -13,8 +13,9 @@ Public Module JobTests
         Expect(run, run.Shown.Contains("label: " & version & "V2.1.4"), "the version was not shown")
         Expect(run, run.Dialogs().SequenceEqual({confirm, confirm, updated}), "the dialogs differ")
         Expect(run, run.Ended, "the program did not end")
-        Expect(run, run.Unit().Length = 2 AndAlso run.Unit()(0).StartsWith("main: ") AndAlso run.Unit()(0).EndsWith(": yes") AndAlso
-               run.Unit()(1).StartsWith("sensor: ") AndAlso run.Unit()(1).EndsWith(": yes"), "a board did not get its image")
+        Dim record As String() = run.Unit()
+        Expect(run, record.Length = 2 AndAlso record(0).StartsWith("main: ") AndAlso record(0).EndsWith(": yes") AndAlso
+               record(1).StartsWith("sensor: ") AndAlso record(1).EndsWith(": yes"), "a board did not get its image")
     End Sub
 
     Public Sub Form1UpdatesBothBoards()
