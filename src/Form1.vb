@@ -72,6 +72,7 @@ Public Class Form1
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
+            my_step = -1
         End Try
 
     End Sub

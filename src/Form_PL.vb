@@ -100,6 +100,7 @@ Public Class Form_PL
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            my_step = -1
         End Try
     End Sub
     ''' <summary>

@@ -110,6 +110,7 @@ Public Class Form_cn
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
+            my_step = -1
 
         End Try
 

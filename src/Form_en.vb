@@ -102,6 +102,7 @@ Public Class Form_en
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
+            my_step = -1
         End Try
     End Sub
     ''' <summary>

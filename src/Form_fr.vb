@@ -113,6 +113,7 @@ Public Class Form_fr
             End If
         Catch ex As Exception
             MsgBox(ex.Message)
+            my_step = -1
         End Try
     End Sub
 

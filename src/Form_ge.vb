@@ -101,6 +101,7 @@ Public Class Form_ge
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            my_step = -1
         End Try
     End Sub
 

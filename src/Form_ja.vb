@@ -111,6 +111,7 @@ Public Class Form_ja
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            my_step = -1
         End Try
 
     End Sub

@@ -81,6 +81,7 @@ Public Class Form_ko
 			End If
 		Catch ex As Exception
 			MsgBox(ex.Message)
+			my_step = -1
 		End Try
 	End Sub
 	Private Sub TimeDelay(ByVal DT As Integer)

@@ -66,6 +66,16 @@ Public Module JobTests
         Expect(run, run.Ended, "the program did not end")
     End Sub
 
+    ' Job 3 in each form: a COM entry that cannot be opened as a serial line gives the error, and the
+    ' program ends.
+    Public Sub UnopenablePortEndsTheProgram()
+        For Each language As String In {"", "cn", "en", "fr", "ge", "ja", "ko", "PL"}
+            Dim run As New Session(language, unit:=Nothing)
+            File.WriteAllText(Path.Combine(run.Folder, "COM5"), "")
+            Expect(run.Run("yes", "OK"), run.Dialogs().Count = 1 AndAlso run.Ended, "the program did not end in form " & language)
+        Next
+    End Sub
+
     ' Job 4: a banner in two parts gives the 4-character version, and the download goes on.
     Public Sub TwoPartBannerGivesTheShortVersion()
         Dim run As Session = New Session("cn", unit:="--two-part").Run("yes", "Yes", "no", "Yes")
