@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # Starts SYTATEC as a user runs it here: ./start.sh [cn|en|fr|ge|ja|ko|PL] [options]
 # No language starts Form1 (traditional Chinese). Options: --no-unit (no adapter attached), or the
-# unit stand-in's --two-part, --bad-remainder, --no-ack, --reject (see stubs/unit/Unit.vb).
+# unit stand-in's --two-part, --bad-remainder, --no-ack, --reject, --bad-version (see
+# stubs/unit/Unit.vb).
 # It builds what is out of date, lays out the working folder (run/, or $SYTATEC_WORK), starts the
 # unit stand-in there as COM5, and runs the program under Mono with the serial line's shim, on
 # $DISPLAY or, without one, under Xvfb. The unit stops when the program ends.

@@ -464,7 +464,8 @@ Public Class Form1
                 ' This loop spins with DoEvents until Timer1_Tick accepts the version banner.
                 Do
                     Application.DoEvents()
-                Loop Until flg_code_ok = True
+                Loop Until flg_code_ok = True Or RS232.IsOpen = False Or IsDisposed
+                If flg_code_ok = False Then End
                 flg_code_ok = False
                 my_step += 1
                 btn_yes_Click(sender, e)

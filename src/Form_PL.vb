@@ -446,10 +446,11 @@ Public Class Form_PL
                 btn_yes.Visible = False
                 btn_no.Visible = False
                 ' Busy wait that pumps messages so Timer1_Tick can run and set flg_code_ok; there
-                ' is no timeout, and only btn_no can leave the loop by ending the program.
+                ' is no timeout. A port closed by a tick error or a closed window ends the program.
                 Do
                     Application.DoEvents()
-                Loop Until flg_code_ok = True
+                Loop Until flg_code_ok = True Or RS232.IsOpen = False Or IsDisposed
+                If flg_code_ok = False Then End
                 flg_code_ok = False
                 my_step += 1
                 Call btn_yes_Click(sender, e)

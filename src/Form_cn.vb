@@ -490,7 +490,8 @@ Public Class Form_cn
                 ' Waits, pumping messages, until Timer1_Tick sets flg_code_ok.
                 Do
                     Application.DoEvents()
-                Loop Until flg_code_ok = True
+                Loop Until flg_code_ok = True Or RS232.IsOpen = False Or IsDisposed
+                If flg_code_ok = False Then End
                 flg_code_ok = False
                 my_step += 1
                 btn_yes_Click(sender, e)

@@ -457,7 +457,8 @@ Public Class Form_en
                 ' responsive through DoEvents.
                 Do
                     Application.DoEvents()
-                Loop Until flg_code_ok
+                Loop Until flg_code_ok Or RS232.IsOpen = False Or IsDisposed
+                If flg_code_ok = False Then End
                 flg_code_ok = False
                 my_step += 1
                 btn_yes_Click(sender, e)

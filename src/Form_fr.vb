@@ -489,7 +489,8 @@ Public Class Form_fr
 
                     Application.DoEvents()
 
-                Loop Until flg_code_ok = True
+                Loop Until flg_code_ok = True Or RS232.IsOpen = False Or IsDisposed
+                If flg_code_ok = False Then End
 
                 flg_code_ok = False
 

@@ -490,7 +490,8 @@ Public Class Form_ja
                 ' enabled above or the loop never ends.
                 Do
                     Application.DoEvents()
-                Loop While flg_code_ok = False
+                Loop While flg_code_ok = False And RS232.IsOpen And Not IsDisposed
+                If flg_code_ok = False Then End
 
                 flg_code_ok = False
 

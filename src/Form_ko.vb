@@ -439,7 +439,8 @@ Public Class Form_ko
                 ' and sets flg_code_ok.
                 Do
                     Application.DoEvents()
-                Loop Until flg_code_ok = True
+                Loop Until flg_code_ok = True Or RS232.IsOpen = False Or IsDisposed
+                If flg_code_ok = False Then End
                 flg_code_ok = False
                 my_step = my_step + 1
                 btn_yes_Click(sender, e)

@@ -6,7 +6,8 @@ Imports System.Threading
 ''' language argument, then clicks the wizard's buttons and answers its dialogs in the order given,
 ''' and prints what the user is shown (dialog texts, Label2, TextBox1), one line each, as it shows.
 ''' Actions: "yes" or "no" click that button; "Yes", "No" or "OK" answer the next dialog; "label"
-''' waits for Label2 to show; "pause" waits two seconds; "stop" ends the process with code 99.
+''' waits for Label2 to show; "pause" waits two seconds; "close" closes the wizard's window; "stop"
+''' ends the process with code 99.
 ''' </summary>
 Module Driver
     Private actions As String()
@@ -49,6 +50,9 @@ Module Driver
                     Case "pause"
                         Dim begun As Integer = Environment.TickCount
                         WaitUntil("two seconds", Function() Environment.TickCount - begun >= 2000)
+                    Case "close"
+                        Dim form As Form = Wizard()
+                        form.BeginInvoke(New MethodInvoker(AddressOf form.Close))
                     Case "stop"
                         Report("stopped")
                         Environment.Exit(99)

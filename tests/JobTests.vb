@@ -76,6 +76,15 @@ Public Module JobTests
         Next
     End Sub
 
+    ' Job 4 in each form: a whole banner without a "V" gives the error, the port closes and the
+    ' program ends, with nothing sent.
+    Public Sub BannerWithoutVersionEndsTheProgram()
+        For Each language As String In {"", "cn", "en", "fr", "ge", "ja", "ko", "PL"}
+            Dim run As Session = New Session(language, unit:="--bad-version").Run("yes", "OK")
+            Expect(run, run.Dialogs().Count = 1 AndAlso run.Ended AndAlso run.Unit().Length = 0, "the program did not end in form " & language)
+        Next
+    End Sub
+
     ' Job 4: a banner in two parts gives the 4-character version, and the download goes on.
     Public Sub TwoPartBannerGivesTheShortVersion()
         Dim run As Session = New Session("cn", unit:="--two-part").Run("yes", "Yes", "no", "Yes")
@@ -88,6 +97,14 @@ Public Module JobTests
         Dim run As Session = New Session("ja", unit:="--bad-remainder").Run("yes", "label", "pause", "stop")
         Expect(run, run.Shown.Where(Function(line) line.StartsWith("label: ")).SequenceEqual({"label: もう一回試してください。"}), "no try-again text")
         Expect(run, run.Dialogs().Count = 0 AndAlso Not run.Ended AndAlso run.Unit().Length = 0, "the wizard went on")
+    End Sub
+
+    ' Job 4 in each form: closing the window while the wizard waits for the version ends the program.
+    Public Sub ClosingTheWindowWhileWaitingEndsTheProgram()
+        For Each language As String In {"", "cn", "en", "fr", "ge", "ja", "ko", "PL"}
+            Dim run As Session = New Session(language, unit:="--bad-remainder").Run("yes", "label", "close")
+            Expect(run, run.Ended, "the program did not end in form " & language)
+        Next
     End Sub
 
     ' Job 5: No at the confirm ends the program with nothing sent.

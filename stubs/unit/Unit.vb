@@ -11,7 +11,8 @@
 '    whether it equals that board's image.
 ' Options: --two-part (the banner in two parts, the second exactly 26 characters, sent once the
 ' first has been read), --bad-remainder (the second part one character short), --no-ack (blocks
-' are not answered), --reject (every header is rejected).
+' are not answered), --reject (every header is rejected), --bad-version (the whole banner with "Rev="
+' for "Ver=", so that no "V" is in it).
 Imports System.Runtime.InteropServices
 Imports System.Threading
 
@@ -102,7 +103,7 @@ Module Unit
 
     Private Sub SendBanner()
         If Not options.Contains("--two-part") AndAlso Not options.Contains("--bad-remainder") Then
-            Send(Text.Encoding.ASCII.GetBytes(Banner))
+            Send(Text.Encoding.ASCII.GetBytes(If(options.Contains("--bad-version"), Banner.Replace("Ver=", "Rev="), Banner)))
             Return
         End If
         Dim first As String = Banner.Substring(0, Banner.Length - 26)
