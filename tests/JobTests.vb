@@ -4,6 +4,8 @@ Imports System.IO
 ''' Each job through the real program (see Session). The texts are the ones each form shows.
 ''' </summary>
 Public Module JobTests
+    ' The first argument that starts each form; "" starts Form1.
+    Private ReadOnly Languages As String() = {"", "cn", "en", "fr", "ge", "ja", "ko", "PL"}
 
     ' Job 1-7 in each form: start, connect, read the version (full banner), confirm, download the
     ' main image, back to step 0, the second pass downloads the sensor image, "updated" and the end.
@@ -69,7 +71,7 @@ Public Module JobTests
     ' Job 3 in each form: a COM entry that cannot be opened as a serial line gives the error, and the
     ' program ends.
     Public Sub UnopenablePortEndsTheProgram()
-        For Each language As String In {"", "cn", "en", "fr", "ge", "ja", "ko", "PL"}
+        For Each language As String In Languages
             Dim run As New Session(language, unit:=Nothing)
             File.WriteAllText(Path.Combine(run.Folder, "COM5"), "")
             Expect(run.Run("yes", "OK"), run.Dialogs().Count = 1 AndAlso run.Ended, "the program did not end in form " & language)
@@ -79,7 +81,7 @@ Public Module JobTests
     ' Job 4 in each form: a whole banner without a "V" gives the error, the port closes and the
     ' program ends, with nothing sent.
     Public Sub BannerWithoutVersionEndsTheProgram()
-        For Each language As String In {"", "cn", "en", "fr", "ge", "ja", "ko", "PL"}
+        For Each language As String In Languages
             Dim run As Session = New Session(language, unit:="--bad-version").Run("yes", "OK")
             Expect(run, run.Dialogs().Count = 1 AndAlso run.Ended AndAlso run.Unit().Length = 0, "the program did not end in form " & language)
         Next
@@ -101,7 +103,7 @@ Public Module JobTests
 
     ' Job 4 in each form: closing the window while the wizard waits for the version ends the program.
     Public Sub ClosingTheWindowWhileWaitingEndsTheProgram()
-        For Each language As String In {"", "cn", "en", "fr", "ge", "ja", "ko", "PL"}
+        For Each language As String In Languages
             Dim run As Session = New Session(language, unit:="--bad-remainder").Run("yes", "label", "close")
             Expect(run, run.Ended, "the program did not end in form " & language)
         Next
