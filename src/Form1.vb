@@ -47,7 +47,6 @@ Public Class Form1
         FT_Close(m_hPort)
 
         Try
-            mPortName = mPortName
             mBaudRate = 57600
             mParity = Parity.None
             mDataBit = 8
@@ -235,7 +234,7 @@ Public Class Form1
                 Do
                     RS232.ReadTimeout = 2000
                     mystr = RS232.ReadChar()
-                Loop Until mystr = CInt(17)
+                Loop Until mystr = 17
 
                 For ii = 0 To data_index.Length - 2
                     ' Each later chunk runs from just past one marker through the next marker,
@@ -245,7 +244,7 @@ Public Class Form1
                     Do
                         RS232.ReadTimeout = 2000
                         mystr = RS232.ReadChar()
-                    Loop Until mystr = CInt(17) Or ii = data_index.Length - 2
+                    Loop Until mystr = 17 Or ii = data_index.Length - 2
                     ' Progress ends at 100 on the last pass. With 50 markers, ii = 0 gives 4 and
                     ' ii = 48 gives 100.
                     ProgressBar1.Value = ((ii + 2) / data_index.Length) * 100

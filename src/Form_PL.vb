@@ -71,14 +71,13 @@ Public Class Form_PL
         FT_Close(m_hPort)
 
         Try
-            mPortName = mPortName
             ' 57600 baud, no parity, 8 data bits, 1 stop bit.
             mBaudRate = 57600
-            mParity = 0
+            mParity = Parity.None
             mDataBit = 8
-            mStopbit = 1
+            mStopbit = StopBits.One
 
-            RS232 = New SerialPort(mPortName, CType(mBaudRate, Integer), CType(mParity, Parity), CType(mDataBit, Integer), CType(mStopbit, StopBits))
+            RS232 = New SerialPort(mPortName, mBaudRate, mParity, mDataBit, mStopbit)
             RS232.Encoding = Encoding.ASCII
 
             Timer1.Enabled = True
@@ -245,9 +244,9 @@ Public Class Form_PL
 
                         chkstr = RS232.ReadChar
                     Loop Until (chkstr = &H11) Or (idx = data_index.Length - 2)
-                    ' Percent of packets sent: with three delimiters, idx 0 gives CInt(2/3*100) =
-                    ' 67 and idx 1 gives 100.
-                    ProgressBar1.Value = CInt((idx + 2) / data_index.Length * 100)
+                    ' Percent of packets sent: with three delimiters, idx 0 gives 2/3*100
+                    ' rounded to 67 and idx 1 gives 100.
+                    ProgressBar1.Value = (idx + 2) / data_index.Length * 100
                     Application.DoEvents()
                 Next idx
             Catch ex As Exception
@@ -333,7 +332,7 @@ Public Class Form_PL
                     If Strings.Left(Buf_ver, 1) = "A" And (Buf_ver.Length = 63 Or Buf_ver.Length = 64) Then
                         Timer1.Enabled = False
                         Buf_ver = Replace(Buf_ver, "Control Board ", "")
-                        Buf_ver = Replace(Buf_ver, ".0", Chr(13) + Chr(10))
+                        Buf_ver = Replace(Buf_ver, ".0", vbCrLf)
                         Buf_ver = Replace(Buf_ver, "Ver=", "V")
                         TextBox1.Text = ""
                         TextBox1.Text &= Buf_ver & vbCrLf
@@ -360,7 +359,7 @@ Public Class Form_PL
                     ElseIf Strings.Left(Buf_ver, 1) = "A" And Buf_ver.Length < 63 Then
                         Timer1.Enabled = False
                         Buf_ver = Replace(Buf_ver, "Control Board ", "")
-                        Buf_ver = Replace(Buf_ver, ".0", Chr(13) + Chr(10))
+                        Buf_ver = Replace(Buf_ver, ".0", vbCrLf)
                         Buf_ver = Replace(Buf_ver, "Ver=", "V")
                         TextBox1.Text = ""
                         TextBox1.Text &= Buf_ver

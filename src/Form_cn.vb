@@ -48,7 +48,7 @@ Public Class Form_cn
         ' writing 1 keeps it from running again.
         Dim logText As String = System.IO.File.ReadAllText("C:\My_setting\MiteTor\log.txt")
 
-        If CDbl(logText) = 0 Then
+        If logText = 0 Then
 
             Shell("CDM20600.exe", AppWinStyle.Hide)
             IO.File.WriteAllText("C:\My_setting\MiteTor\log.txt", 1)
@@ -82,7 +82,6 @@ Public Class Form_cn
 
 
         Try
-            mPortName = mPortName
             ' 57600 baud, 8 data bits, no parity, one stop bit.
             mBaudRate = 57600
             mParity = Parity.None
@@ -273,7 +272,7 @@ Public Class Form_cn
 
                     ' With 50 offsets, the first block shows 2/50 = 4% and the last (i1 = 48)
                     ' shows 100%.
-                    ProgressBar1.Value = CInt(((i1 + 2) / data_index.Length) * 100)
+                    ProgressBar1.Value = ((i1 + 2) / data_index.Length) * 100
 
                     Application.DoEvents()
 

@@ -51,10 +51,10 @@ Public Class Form_en
         ProgressBar1.Visible = False
         Timer1.Enabled = False
         Dim log As String = System.IO.File.ReadAllText("C:\My_setting\MiteTor\log.txt")
-        ' The file holds "0" until the installer has run once. Shell style 0 runs it hidden, and
+        ' The file holds "0" until the installer has run once. Shell runs it hidden, and
         ' writing 1 stops later launches from running it again.
         If log = 0 Then
-            Shell("CDM20600.exe", 0)
+            Shell("CDM20600.exe", AppWinStyle.Hide)
             System.IO.File.WriteAllText("C:\My_setting\MiteTor\log.txt", 1)
         End If
         ' Starts the wizard at step 0 without waiting for a click.
@@ -78,7 +78,6 @@ Public Class Form_en
         mPortName = "COM" + IntPort.ToString()
         D2XX_mod.FT_Close(m_hPort)
         Try
-            mPortName = mPortName
             mBaudRate = 57600
             mParity = Parity.None
             mDataBit = 8
@@ -97,7 +96,7 @@ Public Class Form_en
                 TextBox1.SelectionStart = TextBox1.Text.Length
                 TextBox1.ScrollToCaret()
             Else
-                MsgBox("~~Port has been opened~~", 1 + 16)
+                MsgBox("~~Port has been opened~~", MsgBoxStyle.OkCancel + MsgBoxStyle.Critical)
                 End
             End If
         Catch ex As Exception

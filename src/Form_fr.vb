@@ -84,7 +84,6 @@ Public Class Form_fr
         Call D2XX_mod.FT_Close(m_hPort)
 
         Try
-            mPortName = mPortName
             ' Fixed link settings: 57600 baud, 8 data bits, no parity, one stop bit.
             mBaudRate = 57600
             mParity = System.IO.Ports.Parity.None

@@ -69,7 +69,6 @@ Public Class Form_ge
         FT_Close(m_hPort)
 
         Try
-            mPortName = mPortName
             mBaudRate = 57600
             mParity = Parity.None
             mDataBit = 8

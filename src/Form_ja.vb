@@ -62,7 +62,6 @@ Public Class Form_ja
     End Sub
     Private Sub Open_com()
         Dim devnum As Int16
-        Dim devName As String
         Dim ftStatus As FT_STATUS
 
         ' The D2XX handle to device 0 is used only to look up its COM number. It is closed before
@@ -76,13 +75,12 @@ Public Class Form_ja
             Exit Sub
         End If
         ftStatus = FT_GetComPortNumber(m_hPort, devnum)
-        devName = "COM" + devnum.ToString
+        mPortName = "COM" + devnum.ToString
 
         ftStatus = FT_Close(m_hPort)
 
         Try
 
-            mPortName = devName
             Me.mBaudRate = 57600
             Me.mParity = System.IO.Ports.Parity.None
             Me.mDataBit = 8

@@ -56,7 +56,6 @@ Public Class Form_ko
 		mPortName = "COM" & port_num.ToString
 		D2XX_mod.FT_Close(m_hPort)
 		Try
-			mPortName = mPortName
 			mBaudRate = 57600
 			mParity = System.IO.Ports.Parity.None
 			mDataBit = 8
