@@ -14,8 +14,8 @@ Public Class Form1
         Timer1.Enabled = False
         ' When the file holds 0, CDM20600.exe is run hidden and 1 is written back, so it runs only
         ' until the first success.
-        Dim Count As String = File.ReadAllText("C:\My_setting\MiteTor\log.txt")
-        If Count = 0 Then
+        Dim log As String = File.ReadAllText("C:\My_setting\MiteTor\log.txt")
+        If log = 0 Then
             Shell("CDM20600.exe", AppWinStyle.Hide)
             File.WriteAllText("C:\My_setting\MiteTor\log.txt", 1)
 
@@ -117,8 +117,8 @@ Public Class Form1
 
         Dim bteWrite() As Byte = {0}
 
-        Dim bb() As Byte = New Byte(800000) {}
-        Dim mystr As String
+        Dim imageByte() As Byte = New Byte(800000) {}
+        Dim reply As String
         Dim ii As Integer = 0
 
         Dim cc As Long = 0
@@ -129,24 +129,24 @@ Public Class Form1
 
 
             If file_check_num = 0 Then
-                bb = My.Resources._3G_FL760_Main_V2_FF_100519
+                imageByte = My.Resources._3G_FL760_Main_V2_FF_100519
 
             ElseIf file_check_num = 1 Then
-                bb = My.Resources._3G_FL760_Sensor_V2_FF_100519
+                imageByte = My.Resources._3G_FL760_Sensor_V2_FF_100519
 
             End If
             ' Bytes of value 69 mark where each chunk ends. The first pass counts them to size
             ' data_index, and the second pass records their offsets in ascending order. For
             ' example, markers at offsets 20 and 35 give data_index = {20, 35}.
-            For jj = 0 To bb.Length - 1
-                If bb(jj) = 69 Then
+            For jj = 0 To imageByte.Length - 1
+                If imageByte(jj) = 69 Then
                     kk += 1
                 End If
             Next
             ReDim data_index(kk - 1)
             kk = 0
-            For jj = 0 To bb.Length - 1
-                If bb(jj) = 69 Then
+            For jj = 0 To imageByte.Length - 1
+                If imageByte(jj) = 69 Then
                     data_index(kk) = jj
                     kk += 1
                 End If
@@ -161,18 +161,18 @@ Public Class Form1
             If flg_sure = False Then
                 RS232.Write("U")
                 For ii = 0 To 11
-                    RS232.Write(bb, ii, 1)
+                    RS232.Write(imageByte, ii, 1)
                 Next
                 TimeDelay(500)
-                mystr = RS232.ReadExisting
+                reply = RS232.ReadExisting
             ElseIf flg_sure = True Then
-                mystr = " G_Code Pass MBOOT"
+                reply = " G_Code Pass MBOOT"
             End If
 
 
             ' The 9th character of the reply must be "P". On the re-entered call the fixed string
             ' below has "P" at position 9 and "M" at 14, so the header check is skipped.
-            If Mid(mystr, 9, 1) <> "P" Then
+            If Mid(reply, 9, 1) <> "P" Then
                 RS232.Close()
                 TextBox1.Text &= mPortName + "  Closed" + ControlChars.NewLine
                 TextBox1.SelectionStart = TextBox1.Text.Length
@@ -195,7 +195,7 @@ Public Class Form1
                     ' method then re-enters itself with flg_sure set to send that image, and the
                     ' flags are reset to 0 when it returns. Any other letter falls through and
                     ' sends the image already loaded.
-                    If Mid(mystr, 14, 1) = "S" Then
+                    If Mid(reply, 14, 1) = "S" Then
                         flg_sure = True
                         file_check_num = 1
                         btnSend_Click(sender, e)
@@ -204,7 +204,7 @@ Public Class Form1
                         file_check_num = 0
                         Return
 
-                    ElseIf Mid(mystr, 14, 1) = "M" Then
+                    ElseIf Mid(reply, 14, 1) = "M" Then
                         flg_sure = True
                         file_check_num = 0
                         btnSend_Click(sender, e)
@@ -228,23 +228,23 @@ Public Class Form1
             Try
                 ' The first chunk runs from byte 12 through the first marker, inclusive. With the
                 ' first marker at 20, that is 20 - 12 + 1 = 9 bytes.
-                RS232.Write(bb, 12, data_index(0) - 12 + 1)
+                RS232.Write(imageByte, 12, data_index(0) - 12 + 1)
                 ' Each chunk must be answered with a byte of value 17 within 2000 ms. A timeout
                 ' goes to the Catch below, which resets the flags and the button.
                 Do
                     RS232.ReadTimeout = 2000
-                    mystr = RS232.ReadChar()
-                Loop Until mystr = 17
+                    reply = RS232.ReadChar()
+                Loop Until reply = 17
 
                 For ii = 0 To data_index.Length - 2
                     ' Each later chunk runs from just past one marker through the next marker,
                     ' inclusive. With markers at 20 and 35, that is 15 bytes starting at offset
                     ' 21.
-                    RS232.Write(bb, data_index(ii) + 1, data_index(ii + 1) - data_index(ii))
+                    RS232.Write(imageByte, data_index(ii) + 1, data_index(ii + 1) - data_index(ii))
                     Do
                         RS232.ReadTimeout = 2000
-                        mystr = RS232.ReadChar()
-                    Loop Until mystr = 17 Or ii = data_index.Length - 2
+                        reply = RS232.ReadChar()
+                    Loop Until reply = 17 Or ii = data_index.Length - 2
                     ' Progress ends at 100 on the last pass. With 50 markers, ii = 0 gives 4 and
                     ' ii = 48 gives 100.
                     ProgressBar1.Value = ((ii + 2) / data_index.Length) * 100

@@ -4,7 +4,7 @@ Imports System.Text
 
 Public Class Form_PL
 
-#Region "PL 模式名稱或缺乏 M13 的 G 代碼接收確認程式"
+#Region "Fields, Load and the serial port"
     Private WithEvents RS232 As SerialPort
     Private mBaudRate As Integer
     Private mParity As Parity
@@ -51,7 +51,7 @@ Public Class Form_PL
         Call btn_yes_Click(sender, e)
     End Sub
     Private Sub Open_com()
-        Dim dwLocation As Int16
+        Dim portNum As Int16
         Dim Status As FT_STATUS
 
         ' Device index 0 is opened only to learn its COM number; that handle is closed before the
@@ -65,9 +65,9 @@ Public Class Form_PL
             Exit Sub
         End If
 
-        FT_GetComPortNumber(m_hPort, dwLocation)
+        FT_GetComPortNumber(m_hPort, portNum)
 
-        mPortName = "COM" & dwLocation.ToString
+        mPortName = "COM" & portNum.ToString
         FT_Close(m_hPort)
 
         Try
@@ -118,7 +118,7 @@ Public Class Form_PL
 
     Private Sub btnSend_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSend.Click
         Dim modechk_send As Int16
-        Dim succes As String
+        Dim reply As String
         Dim chkstr As String
         Dim file_byte() As Byte = New Byte() {0}
         Dim file_ReadAll() As Byte = New Byte(800000) {}
@@ -170,13 +170,13 @@ Public Class Form_PL
                     RS232.Write(file_ReadAll, idx, 1)
                 Next idx
                 TimeDelay(500)
-                succes = RS232.ReadExisting
+                reply = RS232.ReadExisting
             ElseIf flg_sure = True Then
-                succes = " G_Code Pass MBOOT"
+                reply = " G_Code Pass MBOOT"
             End If
 
             ' Mid is 1-based; an empty or short reply also fails here.
-            If Mid(succes, 9, 1) <> "P" Then
+            If Mid(reply, 9, 1) <> "P" Then
                 RS232.Close()
                 TextBox1.Text &= mPortName & "  Closed" + vbCrLf
                 TextBox1.SelectionStart = TextBox1.Text.Length
@@ -197,7 +197,7 @@ Public Class Form_PL
                 ' Character 14 of the reply picks the image for the nested call: "S" loads the
                 ' sensor image, "M" the main one. Any other value falls through and uploads the
                 ' image already loaded in this call.
-                If Mid(succes, 14, 1) = "S" Then
+                If Mid(reply, 14, 1) = "S" Then
                     flg_sure = True
                     file_check_num = 1
                     Call btnSend_Click(sender, e)
@@ -207,7 +207,7 @@ Public Class Form_PL
                     flg_sure = False
                     file_check_num = 0
                     Exit Sub
-                ElseIf Mid(succes, 14, 1) = "M" Then
+                ElseIf Mid(reply, 14, 1) = "M" Then
                     flg_sure = True
                     file_check_num = 0
                     Call btnSend_Click(sender, e)
@@ -316,11 +316,11 @@ Public Class Form_PL
     End Sub
 
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
-        Dim s As Integer
-        Dim comma As Integer
+        Dim g_pos As Integer
+        Dim v_pos As Integer
         Dim R_V_time As String
         Dim so_v As Integer
-        Dim com_v As String
+        Dim short_ver As String
         Dim R_V As String
         Try
             If RS232.IsOpen = True Then
@@ -336,11 +336,11 @@ Public Class Form_PL
                         Buf_ver = Replace(Buf_ver, "Ver=", "V")
                         TextBox1.Text = ""
                         TextBox1.Text &= Buf_ver & vbCrLf
-                        comma = InStr(Buf_ver, "V")
-                        s = InStrRev(Buf_ver, "G")
+                        v_pos = InStr(Buf_ver, "V")
+                        g_pos = InStrRev(Buf_ver, "G")
                         ' Takes the text from the first "V" up to two characters before the last
                         ' "G": with "V" at 5 and "G" at 12, characters 5 to 10.
-                        R_V = Mid(Buf_ver, comma, (s - comma - 1))
+                        R_V = Mid(Buf_ver, v_pos, (g_pos - v_pos - 1))
                         TextBox1.SelectionStart = TextBox1.Text.Length
                         TextBox1.ScrollToCaret()
 
@@ -364,7 +364,7 @@ Public Class Form_PL
                         TextBox1.Text = ""
                         TextBox1.Text &= Buf_ver
                         so_v = InStr(Buf_ver, "V")
-                        com_v = Mid(Buf_ver, so_v, 4)
+                        short_ver = Mid(Buf_ver, so_v, 4)
                         Call TimeDelay(500)
                         Buf_ver = RS232.ReadExisting
                         If Buf_ver.Length = 26 Then
@@ -377,7 +377,7 @@ Public Class Form_PL
                             btnSend.BackColor = Color.White
                             btnSend.Focus()
                             Label2.Visible = True
-                            Label2.Text = "OK, Bieżąca wersja:" & com_v
+                            Label2.Text = "OK, Bieżąca wersja:" & short_ver
                             flg_code_ok = True
                             Timer1.Enabled = True
                         Else

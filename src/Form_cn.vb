@@ -132,28 +132,28 @@ Public Class Form_cn
         ' Timer1_Tick's ReadExisting would take the device's replies, so the timer stays off while
         ' sending.
         Timer1.Enabled = False
-        Dim i1, i2 As Int32, printabledataByte(800000) As Byte
+        Dim i1, i2 As Int32, imageByte(800000) As Byte
         Dim fileLength As Int64 = 0
 
         Dim count As Integer
-        Dim Stemp As String, sum As Integer
+        Dim reply As String, sum As Integer
 
         Try
             If file_check_num = 0 Then
 
-                printabledataByte = My.Resources._3G_FL760_Main_V2_FF_100519
+                imageByte = My.Resources._3G_FL760_Main_V2_FF_100519
 
             ElseIf file_check_num = 1 Then
 
-                printabledataByte = My.Resources._3G_FL760_Sensor_V2_FF_100519
+                imageByte = My.Resources._3G_FL760_Sensor_V2_FF_100519
 
             End If
 
             ' Every &H45 byte in the image ends one block. The first pass counts them so
             ' data_index can be sized, and the second records their offsets. The image must hold
             ' at least one, since data_index(0) is read below.
-            For i2 = 0 To printabledataByte.Length - 1
-                If printabledataByte(i2) = &H45 Then
+            For i2 = 0 To imageByte.Length - 1
+                If imageByte(i2) = &H45 Then
                     sum += 1
                 End If
             Next
@@ -161,8 +161,8 @@ Public Class Form_cn
             ReDim data_index(sum - 1)
             sum = 0
 
-            For i2 = 0 To printabledataByte.Length - 1
-                If printabledataByte(i2) = &H45 Then
+            For i2 = 0 To imageByte.Length - 1
+                If imageByte(i2) = &H45 Then
                     data_index(sum) = i2
                     sum += 1
 
@@ -183,22 +183,22 @@ Public Class Form_cn
 
                 For i1 = 0 To 11
 
-                    RS232.Write(printabledataByte, i1, 1)
+                    RS232.Write(imageByte, i1, 1)
 
                 Next
 
                 TimeDelay(500)
 
-                Stemp = RS232.ReadExisting()
+                reply = RS232.ReadExisting()
 
             ElseIf flg_sure = True Then
 
-                Stemp = " G_Code Pass MBOOT"
+                reply = " G_Code Pass MBOOT"
             End If
 
             ' Mid is 1-based, so the 9th character must be "P". In " G_Code Pass MBOOT" position 9
             ' is "P" and position 14 is "M".
-            If Mid(Stemp, 9, 1) <> "P" Then
+            If Mid(reply, 9, 1) <> "P" Then
                 RS232.Close()
                 TextBox1.Text += mPortName + "  Closed" + vbCrLf
                 TextBox1.SelectionStart = TextBox1.Text.Length
@@ -219,7 +219,7 @@ Public Class Form_cn
                 ' "M" the main one. The sub then calls itself with flg_sure True. The flags are
                 ' put back afterwards, so the next run starts with the handshake again. Any other
                 ' letter falls through and sends the image already loaded.
-                If Mid(Stemp, 14, 1) = "S" Then
+                If Mid(reply, 14, 1) = "S" Then
                     flg_sure = True
                     file_check_num = 1
                     btnSend_Click(sender, e)
@@ -227,7 +227,7 @@ Public Class Form_cn
                     flg_sure = False
                     file_check_num = 0
                     Exit Sub
-                ElseIf Mid(Stemp, 14, 1) = "M" Then
+                ElseIf Mid(reply, 14, 1) = "M" Then
                     flg_sure = True
                     file_check_num = 0
                     btnSend_Click(sender, e)
@@ -247,7 +247,7 @@ Public Class Form_cn
             Try
                 ' The head block runs from offset 12 through the first &H45 inclusive. The device
                 ' sends 17 when it is ready for more.
-                RS232.Write(printabledataByte, 12, data_index(0) - 12 + 1)
+                RS232.Write(imageByte, 12, data_index(0) - 12 + 1)
                 Do
                     RS232.ReadTimeout = 2000
 
@@ -261,7 +261,7 @@ Public Class Form_cn
                     ' inclusive. Do...Loop Until reads at least one character, so the last block
                     ' still waits for one reply byte. A read past ReadTimeout throws and lands in
                     ' the catch below.
-                    RS232.Write(printabledataByte, data_index(i1) + 1, data_index(i1 + 1) - data_index(i1))
+                    RS232.Write(imageByte, data_index(i1) + 1, data_index(i1 + 1) - data_index(i1))
 
                     Do
                         RS232.ReadTimeout = 2000

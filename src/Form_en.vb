@@ -325,7 +325,6 @@ Public Class Form_en
     End Sub
 
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
-        Dim Buf_A As Integer
         Dim Buf_G As Integer
         Dim Ver As String
         Dim Buf_V As Integer
@@ -347,8 +346,8 @@ Public Class Form_en
                 TextBox1.Text = ""
                 TextBox1.Text &= Buf_ver & vbCrLf
                 Buf_V = InStr(Buf_ver, "V")
-                Buf_A = InStrRev(Buf_ver, "G")
-                Ver = Mid(Buf_ver, Buf_V, Buf_A - Buf_V - 1)
+                Buf_G = InStrRev(Buf_ver, "G")
+                Ver = Mid(Buf_ver, Buf_V, Buf_G - Buf_V - 1)
                 TextBox1.SelectionStart = TextBox1.Text.Length
                 TextBox1.ScrollToCaret()
                 btnSend.Enabled = True

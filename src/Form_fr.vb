@@ -53,12 +53,12 @@ Public Class Form_fr
         ProgressBar1.Visible = False
         Timer1.Enabled = False
 
-        Dim num As String
+        Dim log As String
 
         ' The file holding 0 means the USB driver installer has not run yet. Writing 1 makes the
         ' hidden install happen only once.
-        num = System.IO.File.ReadAllText("C:\My_setting\MiteTor\log.txt")
-        If num = 0 Then
+        log = System.IO.File.ReadAllText("C:\My_setting\MiteTor\log.txt")
+        If log = 0 Then
             Shell("CDM20600.exe", AppWinStyle.Hide)
             System.IO.File.WriteAllText("C:\My_setting\MiteTor\log.txt", 1)
         End If
@@ -130,7 +130,7 @@ Public Class Form_fr
 
     'Sending data related
     Private Sub btnSend_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSend.Click
-        Dim e2 As String
+        Dim ack As String
         Dim file_g_code As Integer = 0
         Dim flg_complete As Boolean = False
 
@@ -140,40 +140,40 @@ Public Class Form_fr
         Dim g_code_ck As String
         Dim stCharaters() As Byte = {0}
         Dim r_size As Long
-        Dim buffer2(800000) As Byte
-        Dim index, l_1 As Integer
+        Dim imageByte(800000) As Byte
+        Dim index, mark_count As Integer
 
         index = 0
-        l_1 = 0
+        mark_count = 0
 
         Try
 
             If file_check_num = 0 Then
 
-                buffer2 = My.Resources._3G_FL760_Main_V2_FF_100519
+                imageByte = My.Resources._3G_FL760_Main_V2_FF_100519
 
             ElseIf file_check_num = 1 Then
 
-                buffer2 = My.Resources._3G_FL760_Sensor_V2_FF_100519
+                imageByte = My.Resources._3G_FL760_Sensor_V2_FF_100519
 
             End If
 
 
-            For index = 0 To buffer2.Length - 1
-                If buffer2(index) = 69 Then
-                    l_1 = l_1 + 1
+            For index = 0 To imageByte.Length - 1
+                If imageByte(index) = 69 Then
+                    mark_count = mark_count + 1
                 End If
             Next
 
             ' The two passes turn every byte 69 into a chunk end. For positions {20, 35, 60}, the
             ' writes cover bytes 12..20, then 21..35, then 36..60, each ending on a byte 69.
-            ReDim data_index(l_1 - 1)
-            l_1 = 0
+            ReDim data_index(mark_count - 1)
+            mark_count = 0
 
-            For index = 0 To buffer2.Length - 1
-                If buffer2(index) = 69 Then
-                    data_index(l_1) = index
-                    l_1 = l_1 + 1
+            For index = 0 To imageByte.Length - 1
+                If imageByte(index) = 69 Then
+                    data_index(mark_count) = index
+                    mark_count = mark_count + 1
                 End If
             Next
 
@@ -190,7 +190,7 @@ Public Class Form_fr
                 RS232.Write("U")
 
                 For num_ent = 0 To 11
-                    RS232.Write(buffer2, num_ent, 1)
+                    RS232.Write(imageByte, num_ent, 1)
                 Next
 
                 TimeDelay(500)
@@ -249,29 +249,29 @@ Public Class Form_fr
 
             Try
 
-                RS232.Write(buffer2, 12, data_index(0) - 12 + 1)
+                RS232.Write(imageByte, 12, data_index(0) - 12 + 1)
 
                 '=====waiting for 0x11===========
                 Do
 
                     RS232.ReadTimeout = 2000
-                    e2 = RS232.ReadChar
+                    ack = RS232.ReadChar
 
-                Loop Until e2 = &H11
+                Loop Until ack = &H11
 
                 '============================================
                 For incount = 0 To data_index.Length - 2
 
-                    RS232.Write(buffer2, data_index(incount) + 1, data_index(incount + 1) - data_index(incount))
+                    RS232.Write(imageByte, data_index(incount) + 1, data_index(incount + 1) - data_index(incount))
 
                     '=====waiting for 0x11===========
 
                     Do
 
                         RS232.ReadTimeout = 2000
-                        e2 = RS232.ReadChar
+                        ack = RS232.ReadChar
 
-                    Loop Until ((e2 = &H11) Or incount = data_index.Length - 2)
+                    Loop Until ((ack = &H11) Or incount = data_index.Length - 2)
 
                     '============================================
 
@@ -352,8 +352,8 @@ Public Class Form_fr
 
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
         Try
-            Dim keys As Integer
-            Dim key_s As String
+            Dim v_pos As Integer
+            Dim short_ver As String
 
             If RS232.IsOpen = False Then
                 Exit Sub
@@ -376,11 +376,11 @@ Public Class Form_fr
                 Buf_ver = Replace(Buf_ver, "Ver=", "V")
                 TextBox1.Text = ""
                 TextBox1.Text = TextBox1.Text & Buf_ver & vbCrLf
-                keys = InStr(Buf_ver, "V")
-                Dim keyl As Integer = InStrRev(Buf_ver, "G")
+                v_pos = InStr(Buf_ver, "V")
+                Dim g_pos As Integer = InStrRev(Buf_ver, "G")
                 ' The version is taken from the first "V" up to two characters before the last
                 ' "G".
-                Dim ver As String = Mid(Buf_ver, keys, keyl - keys - 1)
+                Dim ver As String = Mid(Buf_ver, v_pos, g_pos - v_pos - 1)
                 TextBox1.SelectionStart() = TextBox1.Text.Length
                 TextBox1.ScrollToCaret()
                 btnSend.Enabled = True
@@ -399,8 +399,8 @@ Public Class Form_fr
                 Buf_ver = Replace(Buf_ver, "Ver=", "V")
                 TextBox1.Text = ""
                 TextBox1.Text = TextBox1.Text & Buf_ver
-                keys = InStr(Buf_ver, "V")
-                key_s = Mid(Buf_ver, keys, 4)
+                v_pos = InStr(Buf_ver, "V")
+                short_ver = Mid(Buf_ver, v_pos, 4)
                 TimeDelay(500)
                 Buf_ver = RS232.ReadExisting
                 If Buf_ver.Length = 26 Then
@@ -413,7 +413,7 @@ Public Class Form_fr
                     btnSend.BackColor = Color.White
                     btnSend.Focus()
                     Label2.Visible = True
-                    Label2.Text = "OK, Version actuelle :" & key_s
+                    Label2.Text = "OK, Version actuelle :" & short_ver
                     flg_code_ok = True
                     Timer1.Enabled = True
                 Else

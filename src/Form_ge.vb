@@ -37,11 +37,11 @@ Public Class Form_ge
         Label2.Visible = False
         ProgressBar1.Visible = False
         Timer1.Enabled = False
-        Dim my_login As String
+        Dim log As String
         ' The file must exist and hold a number, because the text is compared with 0. CDM20600.exe
         ' runs only while it holds 0, and writing 1 stops later starts from running it.
-        my_login = File.ReadAllText("C:\My_setting\MiteTor\log.txt")
-        If my_login = 0 Then
+        log = File.ReadAllText("C:\My_setting\MiteTor\log.txt")
+        If log = 0 Then
             Shell("CDM20600.exe", AppWinStyle.Hide)
             System.IO.File.WriteAllText("C:\My_setting\MiteTor\log.txt", 1)
         End If
@@ -52,7 +52,7 @@ Public Class Form_ge
 
     Private Sub Open_com()
         Dim ftStatus As FT_STATUS
-        Dim Fcount As Short
+        Dim portNum As Short
         ' Opens the first FTDI device only to learn its COM number. The handle is closed before
         ' SerialPort opens the same device by that name.
         ftStatus = FT_Open(0, m_hPort)
@@ -64,8 +64,8 @@ Public Class Form_ge
             my_step = -1
             Exit Sub
         End If
-        FT_GetComPortNumber(m_hPort, Fcount)
-        mPortName = "COM" & Fcount.ToString
+        FT_GetComPortNumber(m_hPort, portNum)
+        mPortName = "COM" & portNum.ToString
         FT_Close(m_hPort)
 
         Try

@@ -50,8 +50,8 @@ Public Class Form_ja
 
         ' The file must exist and hold a number. "0" means the driver installer has not run yet,
         ' and non-numeric content throws here.
-        Dim str_yugou As String = System.IO.File.ReadAllText("C:\My_setting\MiteTor\log.txt")
-        If str_yugou = 0 Then
+        Dim log As String = System.IO.File.ReadAllText("C:\My_setting\MiteTor\log.txt")
+        If log = 0 Then
             Shell("CDM20600.exe", vbHide)
             ' Writing 1 makes sure the installer runs only on the first start.
             System.IO.File.WriteAllText("C:\My_setting\MiteTor\log.txt", 1)
@@ -132,7 +132,7 @@ Public Class Form_ja
 
         Dim start_sign As String
         Dim current_byte As Integer
-        Dim total_bytes As Integer
+        Dim mark_count As Integer
         Dim check_sum As Long = 0
         Dim receivedata As String
 
@@ -147,23 +147,23 @@ Public Class Form_ja
             If (file_check_num = 0) Then db_write = My.Resources._3G_FL760_Main_V2_FF_100519
             If (file_check_num = 1) Then db_write = My.Resources._3G_FL760_Sensor_V2_FF_100519
             byte_index = 0
-            total_bytes = 0
+            mark_count = 0
             ' Each 0x45 byte marks the end of one block. The first pass counts the markers so
             ' data_index is sized exactly.
             For i = 0 To db_write.Length - 1
                 If db_write(i) = &H45 Then
-                    total_bytes += 1
+                    mark_count += 1
                 End If
             Next
 
             ' The image must contain at least one 0x45 byte. Otherwise data_index is empty, and
             ' data_index(0) below throws into the timeout handler.
-            ReDim data_index(total_bytes - 1)
-            total_bytes = 0
+            ReDim data_index(mark_count - 1)
+            mark_count = 0
             For i = 0 To db_write.Length - 1
                 If db_write(i) = &H45 Then
-                    data_index(total_bytes) = i
-                    total_bytes += 1
+                    data_index(mark_count) = i
+                    mark_count += 1
 
                 End If
             Next
@@ -340,10 +340,10 @@ Public Class Form_ja
 
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
 
-        Dim Staedx_str_loc As Integer
+        Dim Start_str_loc As Integer
         Dim End_str_loc As Integer
         Dim version As String
-        Dim str_ver As Integer
+        Dim ver_str_loc As Integer
         Dim version_1 As String
 
         Try
@@ -366,11 +366,11 @@ Public Class Form_ja
                 TextBox1.Text = ""
                 TextBox1.Text &= Buf_ver & vbCrLf
 
-                Staedx_str_loc = InStr(Buf_ver, "V")
+                Start_str_loc = InStr(Buf_ver, "V")
                 End_str_loc = InStrRev(Buf_ver, "G")
                 ' This takes the text from the first "V" up to two characters before the last "G".
                 ' Example: V at 1 and the last G at 10 gives characters 1 through 8.
-                version = Mid(Buf_ver, Staedx_str_loc, End_str_loc - Staedx_str_loc - 1)
+                version = Mid(Buf_ver, Start_str_loc, End_str_loc - Start_str_loc - 1)
 
                 TextBox1.SelectionStart = TextBox1.Text.Length
                 TextBox1.ScrollToCaret()
@@ -394,9 +394,9 @@ Public Class Form_ja
                 TextBox1.Text = ""
                 TextBox1.Text &= Buf_ver
 
-                str_ver = InStr(Buf_ver, "V")
+                ver_str_loc = InStr(Buf_ver, "V")
                 ' The version shown is the 4 characters starting at the first "V".
-                version_1 = Mid(Buf_ver, str_ver, 4)
+                version_1 = Mid(Buf_ver, ver_str_loc, 4)
 
                 TimeDelay(500)
 

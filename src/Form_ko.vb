@@ -84,11 +84,11 @@ Public Class Form_ko
 		End Try
 	End Sub
 	Private Sub TimeDelay(ByVal DT As Integer)
-		Dim Time As Integer
-		Time = Environment.TickCount
+		Dim StartTime As Integer
+		StartTime = Environment.TickCount
 		' Waits DT milliseconds while still pumping messages, so the form and Timer1 stay
 		' responsive.
-		While Environment.TickCount - Time < DT
+		While Environment.TickCount - StartTime < DT
 			System.Windows.Forms.Application.DoEvents()
 		End While
 	End Sub
@@ -100,7 +100,7 @@ Public Class Form_ko
         ' acknowledgements.
         Timer1.Enabled = False
         Dim fileByte() As Byte = {0}
-        Dim recByte As String
+        Dim reply As String
         Dim filelen As Long = 0
 
         Dim fileByte2(800000) As Byte
@@ -146,15 +146,15 @@ Public Class Form_ko
                 Next
 
                 TimeDelay(500)
-                recByte = RS232.ReadExisting()
+                reply = RS232.ReadExisting()
             ElseIf flg_sure = True Then
                 ' A fixed reply is used on the re-entrant call so it passes the character 9 check
                 ' without repeating the handshake.
-                recByte = " G_Code Pass MBOOT"
+                reply = " G_Code Pass MBOOT"
             End If
             ' Character 9 of the reply must be "P". In the fixed string above, position 9 is the
             ' "P" of "Pass".
-            If Mid(recByte, 9, 1) <> "P" Then
+            If Mid(reply, 9, 1) <> "P" Then
                 RS232.Close()
                 TextBox1.Text += mPortName & "  Closed" + vbCrLf
                 TextBox1.SelectionStart = TextBox1.Text.Length
@@ -172,7 +172,7 @@ Public Class Form_ko
                 ' Character 14 picks the image. "S" reruns this routine with the sensor image and
                 ' "M" with the main image. Any other letter falls through and sends the image
                 ' already loaded.
-                If Mid(recByte, 14, 1) = "S" Then
+                If Mid(reply, 14, 1) = "S" Then
                     flg_sure = True
                     file_check_num = 1
                     btnSend_Click(sender, e)
@@ -182,7 +182,7 @@ Public Class Form_ko
                     ' Exits after the re-entrant call so this outer call does not send a second
                     ' download.
                     Exit Sub
-                ElseIf Mid(recByte, 14, 1) = "M" Then
+                ElseIf Mid(reply, 14, 1) = "M" Then
                     flg_sure = True
                     file_check_num = 0
                     btnSend_Click(sender, e)
@@ -208,8 +208,8 @@ Public Class Form_ko
                     ' A missing acknowledgement throws after 2000 ms and lands in the Timeout
                     ' handler below, which resets the wizard flags.
                     RS232.ReadTimeout = 2000
-                    recByte = RS232.ReadChar()
-                Loop Until recByte = 17
+                    reply = RS232.ReadChar()
+                Loop Until reply = 17
 
 
                 For counter = 0 To data_index.Length - 2
@@ -218,9 +218,9 @@ Public Class Form_ko
                     RS232.Write(fileByte2, data_index(counter) + 1, data_index(counter + 1) - data_index(counter))
                     Do
                         RS232.ReadTimeout = 2000
-                        recByte = RS232.ReadChar()
+                        reply = RS232.ReadChar()
 
-                    Loop Until recByte = 17 Or counter = data_index.Length - 2
+                    Loop Until reply = 17 Or counter = data_index.Length - 2
                     ' The last block (counter = Length - 2) gives exactly 100. With 50 markers,
                     ' the first block shows 2 / 50 * 100 = 4.
                     ProgressBar1.Value = (counter + 2) / data_index.Length * 100
@@ -311,11 +311,11 @@ Public Class Form_ko
 
                     TextBox1.Text = ""
                     TextBox1.Text += Buf_ver + vbCrLf
-                    Dim cnt1 As Integer = InStr(Buf_ver, "V")
-                    Dim cnt2 As Integer = InStrRev(Buf_ver, "G")
+                    Dim v_pos As Integer = InStr(Buf_ver, "V")
+                    Dim g_pos As Integer = InStrRev(Buf_ver, "G")
                     ' The version shown runs from the first "V" up to two characters before the
                     ' last "G".
-                    Dim str_ver As String = Mid(Buf_ver, cnt1, cnt2 - cnt1 - 1)
+                    Dim str_ver As String = Mid(Buf_ver, v_pos, g_pos - v_pos - 1)
                     TextBox1.SelectionStart = TextBox1.Text.Length
                     TextBox1.ScrollToCaret()
                     btnSend.Enabled = True
@@ -339,8 +339,8 @@ Public Class Form_ko
                     TextBox1.Text = ""
                     TextBox1.Text += Buf_ver
 
-                    Dim cnt1 As Integer = InStr(Buf_ver, "V")
-                    Dim str_ver As String = Mid(Buf_ver, cnt1, 4)
+                    Dim v_pos As Integer = InStr(Buf_ver, "V")
+                    Dim str_ver As String = Mid(Buf_ver, v_pos, 4)
 
                     TimeDelay(500)
                     Buf_ver = RS232.ReadExisting()
